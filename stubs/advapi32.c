@@ -62,10 +62,10 @@ int RegEnumValue(Key *k, unsigned index, char *name, unsigned *nameLength, void 
       size_t length = strlen(v.name);
       if (length >= *nameLength) return ERROR_MORE_DATA;
       memcpy(name, v.name, length + 1), *nameLength = length;
-      int dword = atoi(v.type) == 4;
-      uint32_t number = strtoul(v.data, NULL, 0);
+      unsigned valueType = atoi(v.type), number = strtoul(v.data, NULL, 0);
+      int dword = valueType == 4;
       unsigned size = dword ? 4 : strlen(v.data) + 1;
-      if (type) *type = atoi(v.type);
+      if (type) *type = valueType;
       if (!dataSize) return 0;
       if (data && *dataSize < size) return *dataSize = size, ERROR_MORE_DATA;
       if (data) memcpy(data, dword ? (void *)&number : v.data, size);

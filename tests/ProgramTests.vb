@@ -43,7 +43,6 @@ Public Class ProgramTests
 
    <Fact>
    Public Sub StartOnThisMachinesVersionLogsThatNoFixIsNeeded()
-     IO.File.WriteAllText(registryPath, "")
      Dim log As String() = Run(Nothing, "")
 
      Assert.StartsWith("Operation System: ", log(1))
