@@ -165,12 +165,12 @@ Public Class frm1
    ''' non-matching value, or 1. For example, with wave1 and wave3 taken it becomes 4.
    ''' </summary>
    Private Function CheckDriver32RegKey(ByRef wNextIndex As Integer, Optional reg64 As Boolean = False, Optional reg32 As Boolean = False) As Boolean
-     Dim bytesRead As StringBuilder
-     Dim sizeReadBytes As Integer
+     Dim nameBuffer As StringBuilder
+     Dim nameLength As Integer
 
-     Dim LenRead As Integer
+     Dim dataLength As Integer
      Dim lpdwDataType As Integer
-     Dim bytesRead2 As IntPtr
+     Dim hKey As IntPtr
      Dim eData As String
      Dim ValNum As Integer = 0
      Dim ValCaption As String
@@ -182,23 +182,23 @@ Public Class frm1
      'Объект ключа - перечисляемое значение
      Const HKEY_LOCAL_MACHINE As Integer = &H80000002
 
-     Dim keyPath32 As String = IIf(reg32, "\HKEY_LOCAL_MACHINE\SOFTWARE\WOW6432Node\Microsoft\Windows NT\CurrentVersion\Drivers32", "\HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32")
+     Dim keyPath As String = IIf(reg32, "\HKEY_LOCAL_MACHINE\SOFTWARE\WOW6432Node\Microsoft\Windows NT\CurrentVersion\Drivers32", "\HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32")
 
      AddFixVoiceModemsTapiLog("")
      AddFixVoiceModemsTapiLog("-------------------------" & Now.ToString & "-------------------------")
      AddFixVoiceModemsTapiLog("Looking for registry values" & IIf(reg32, " (WOW6432Node)", "") & " ...")
-     AddFixVoiceModemsTapiLog("  Searching for registry key " & keyPath32 & " ...")
+     AddFixVoiceModemsTapiLog("  Searching for registry key " & keyPath & " ...")
 
      Dim retVal As Integer
      If reg64 Then
        ' Access masks combine KEY_QUERY_VALUE (&H1) with KEY_WOW64_64KEY (&H100) or
        ' KEY_WOW64_32KEY (&H200) to pick the registry view.
-       retVal = m_Reestr.RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", 0, &H101, bytesRead2)
+       retVal = m_Reestr.RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", 0, &H101, hKey)
      Else
        If reg32 Then
-         retVal = m_Reestr.RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", 0, &H201, bytesRead2)
+         retVal = m_Reestr.RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", 0, &H201, hKey)
        Else
-         retVal = m_Reestr.RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", 0, &H1, bytesRead2)
+         retVal = m_Reestr.RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", 0, &H1, hKey)
        End If
      End If
 
@@ -216,57 +216,57 @@ Public Class frm1
 
        Dim i As Integer = 0
        ' 16383 characters is the registry's maximum value name length.
-       bytesRead = New StringBuilder(16383)
+       nameBuffer = New StringBuilder(16383)
        Do
          ' RegEnumValue overwrites the size with the name length, so it is reset before every
          ' call.
-         sizeReadBytes = 16383
+         nameLength = 16383
          ' No data buffer is passed, so this call fetches only the name and type.
-         retVal = m_Reestr.RegEnumValue(bytesRead2, i, bytesRead, sizeReadBytes, 0, lpdwDataType, Nothing, 0)
+         retVal = m_Reestr.RegEnumValue(hKey, i, nameBuffer, nameLength, 0, lpdwDataType, Nothing, 0)
 
          If retVal = ERROR_NO_MORE_ITEMS Then
            Exit Do
          ElseIf retVal <> ERROR_SUCCESS Then
          End If
 
-         ValCaption = bytesRead.ToString()
+         ValCaption = nameBuffer.ToString()
 
-         Dim b1 As Boolean = True
+         Dim isWaveValue As Boolean = True
          ' Type 1 is REG_SZ.
          If lpdwDataType <> 1 Then
-           b1 = False
+           isWaveValue = False
          Else
            If LCase(Strings.Left(ValCaption, 4)) <> "wave" Then
-             b1 = False
+             isWaveValue = False
            Else
              If Len(ValCaption) > 4 Then
-               Dim s1 As String = Strings.Right(ValCaption, Len(ValCaption) - 4)
-               If Not m_MyFunctions.IsItNumber(s1) Then
-                 b1 = False
+               Dim numberPart As String = Strings.Right(ValCaption, Len(ValCaption) - 4)
+               If Not m_MyFunctions.IsItNumber(numberPart) Then
+                 isWaveValue = False
                Else
-                 ValNum = CInt(Val(s1))
+                 ValNum = CInt(Val(numberPart))
                End If
              End If
            End If
          End If
 
-         If b1 Then
+         If isWaveValue Then
            'Looking for value
-           LenRead = 0
+           dataLength = 0
            Dim res As Integer
            ' An empty buffer with size 0 makes the call return ERROR_MORE_DATA and put the data
-           ' size, in bytes, into LenRead.
-           Dim bytesRead4 As New StringBuilder(0) 'Null
-           sizeReadBytes = 16383
-           res = m_Reestr.RegEnumValue(bytesRead2, i, bytesRead, sizeReadBytes, 0, lpdwDataType, bytesRead4, LenRead)
+           ' size, in bytes, into dataLength.
+           Dim dataBuffer As New StringBuilder(0) 'Null
+           nameLength = 16383
+           res = m_Reestr.RegEnumValue(hKey, i, nameBuffer, nameLength, 0, lpdwDataType, dataBuffer, dataLength)
 
            ' Data is read only on this path; any other result leaves the value unchecked.
            If res = ERROR_MORE_DATA Then
-             bytesRead4.Capacity = LenRead
-             sizeReadBytes = 16383
-             res = m_Reestr.RegEnumValue(bytesRead2, i, bytesRead, sizeReadBytes, 0, lpdwDataType, bytesRead4, LenRead)
+             dataBuffer.Capacity = dataLength
+             nameLength = 16383
+             res = m_Reestr.RegEnumValue(hKey, i, nameBuffer, nameLength, 0, lpdwDataType, dataBuffer, dataLength)
 
-             eData = bytesRead4.ToString()
+             eData = dataBuffer.ToString()
 
              If LCase(eData) = "serwvdrv.dll" Then
                result = True
@@ -286,7 +286,7 @@ Public Class frm1
          i += 1
        Loop
 
-       m_Reestr.RegCloseKey(bytesRead2)
+       m_Reestr.RegCloseKey(hKey)
      End If
 
      If result Then
