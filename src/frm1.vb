@@ -49,25 +49,25 @@ Public Class frm1
      End If
      AddFixVoiceModemsTapiLog("Running under Administrator account: " & IIf(runUnderAdmin, "yes", "no"))
 
-     Dim result As Boolean, cfg As Boolean, r1 As Boolean, r2 As Boolean
+     Dim result As Boolean, cfg As Boolean, found As Boolean, found32 As Boolean
 
 
      'Fix Driver32
      Dim wNextIndex As Integer = 0
      ' On x64 this reads the 64-bit view. wNextIndex comes back as the value number to write, or
      ' 0 when the entry already exists.
-     r1 = CheckDriver32RegKey(wNextIndex, sys_x64)
+     found = CheckDriver32RegKey(wNextIndex, sys_x64)
 
 
      Dim wNextIndex32 As Integer = 0
      ' Stays True on 32-bit systems, where there is no WOW6432Node view to check.
-     r2 = True
+     found32 = True
      If sys_x64 Then
-       r2 = CheckDriver32RegKey(wNextIndex32, False, True)
+       found32 = CheckDriver32RegKey(wNextIndex32, False, True)
      End If
 
      ' Both views must hold the entry, or a fix is attempted.
-     result = (r1 And r2)
+     result = (found And found32)
 
      cfg = result
      If Not result Then
@@ -110,7 +110,7 @@ Public Class frm1
        Dim ThisValue As String = "wave" & wNextIndex
        Dim ThisData As String
 
-       Dim TestBool As Boolean
+       Dim written As Boolean
 
        AddFixVoiceModemsTapiLog("")
        AddFixVoiceModemsTapiLog("-------------------------" & Now.ToString & "-------------------------")
@@ -119,22 +119,22 @@ Public Class frm1
 
        ThisData = "serwvdrv.dll"
        ' &H80000002 is HKEY_LOCAL_MACHINE.
-       TestBool = m_Reestr.SetRegValue(&H80000002, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", ThisValue, ThisData, sys_x64, False)
+       written = m_Reestr.SetRegValue(&H80000002, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", ThisValue, ThisData, sys_x64, False)
        AddFixVoiceModemsTapiLog("    REG_SZ: " & ThisValue & "='serwvdrv.dll'")
 
-       If TestBool Then
+       If written Then
          AddFixVoiceModemsTapiLog("OK. Fixed.")
        Else
          AddFixVoiceModemsTapiLog("Failed. Not fixed.")
        End If
-       result = result And TestBool
+       result = result And written
      End If
 
      If wNextIndex32 > 0 AndAlso sys_x64 Then
        Dim ThisValue As String = "wave" & wNextIndex32
        Dim ThisData As String
 
-       Dim TestBool As Boolean
+       Dim written As Boolean
 
        AddFixVoiceModemsTapiLog("")
        AddFixVoiceModemsTapiLog("-------------------------" & Now.ToString & "-------------------------")
@@ -144,15 +144,15 @@ Public Class frm1
        ThisData = "serwvdrv.dll"
        ' The subkey path has no WOW6432Node; only the last two arguments differ from the native
        ' write.
-       TestBool = m_Reestr.SetRegValue(&H80000002, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", ThisValue, ThisData, False, True)
+       written = m_Reestr.SetRegValue(&H80000002, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Drivers32", ThisValue, ThisData, False, True)
        AddFixVoiceModemsTapiLog("    REG_SZ: " & ThisValue & "='serwvdrv.dll'")
 
-       If TestBool Then
+       If written Then
          AddFixVoiceModemsTapiLog("OK. Fixed.")
        Else
          AddFixVoiceModemsTapiLog("Failed. Not fixed.")
        End If
-       result = result And TestBool
+       result = result And written
      End If
 
      Return result
