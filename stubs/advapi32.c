@@ -16,7 +16,7 @@ typedef struct { int view; char path[1024]; } Key;
 typedef struct { char buffer[1024], *view, *path, *name, *type, *data; } Value;
 
 static char lines[1024][1024];
-static int count;
+static int count;  /* the file's lines as RegOpenKeyEx last read them */
 
 static const char *registry(void) {
    const char *file = getenv("WINDOWS_REGISTRY");
@@ -56,7 +56,6 @@ int RegOpenKeyEx(void *hKey, const char *subKey, unsigned options, unsigned samD
 int RegEnumValue(Key *k, unsigned index, char *name, unsigned *nameLength, void *reserved, unsigned *type,
                  unsigned char *data, unsigned *dataSize) {
    Value v;
-   load();
    for (int i = 0; i < count; i++) {
       if (!value_of(i, k, &v) || index--) continue;
       size_t length = strlen(v.name);
@@ -79,7 +78,6 @@ int RegEnumValue(Key *k, unsigned index, char *name, unsigned *nameLength, void 
 int RegSetValueEx(Key *k, const char *name, unsigned reserved, unsigned type, const char *data, unsigned size) {
    Value v;
    int written = 0;
-   load();
    FILE *f = fopen(registry(), "w");
    if (!f) return ERROR_ACCESS_DENIED;
    for (int i = 0; i <= count; i++)
